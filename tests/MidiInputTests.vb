@@ -1,6 +1,3 @@
-Imports Midi_Watcher
-Imports Xunit
-
 ' The stand-in winmm (stubs/) gives one input device per file named in WINMM_MIDI_INPUTS.
 Public Class MidiInputTests
     Implements IDisposable

@@ -1,6 +1,3 @@
-Imports Midi_Watcher
-Imports Xunit
-
 Public Class SettingsTests
 
     Private ReadOnly frm As Form1 = Midi_Watcher.My.MyProject.Forms.Form1

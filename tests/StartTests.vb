@@ -1,6 +1,3 @@
-Imports Midi_Watcher
-Imports Xunit
-
 Public Class StartTests
 
     <Fact>
