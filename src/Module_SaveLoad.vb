@@ -226,7 +226,7 @@ Module Module_SaveLoad
 
         If My.Computer.FileSystem.FileExists(iniFileName) Then
             Dim sr As IO.StreamReader = IO.File.OpenText(iniFileName)
-            Do While Not sr.EndOfStream
+            Do While sr IsNot Nothing AndAlso Not sr.EndOfStream
                 l = sr.ReadLine()
                 ' ExtractParamName leaves the value in l. Header, underline and blank lines match
                 ' no case and are ignored.

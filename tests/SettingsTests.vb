@@ -29,6 +29,17 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub FileThatCannotBeOpenedIsSkipped()
+        Dim fileName As String = IO.Path.GetTempFileName()
+        Dim load As New Threading.Thread(Sub() Load_INI(fileName)) With {.IsBackground = True}
+        Using IO.File.Open(fileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None)
+            load.Start()
+            Assert.True(load.Join(5000))
+        End Using
+        IO.File.Delete(fileName)
+    End Sub
+
+    <Fact>
     Public Sub PlacementOffEveryScreenComesBackIntoView()
         frm.Bounds = New Rectangle(5000, 4000, 400, 300)
         Save_INI()
