@@ -89,7 +89,7 @@ Module Module_SaveLoad
 
     ''' <summary>
     ''' Keeps at least 50 pixels of the form inside the screens. A form 400 wide can sit no further
-    ''' left than -350, and its top no higher than -30.
+    ''' than 350 left of the leftmost screen, and its top no higher than 30 above the highest.
     ''' </summary>
     Private Sub EnsureFormVisible(ByVal frm As Form)
         With frm
@@ -99,8 +99,8 @@ Module Module_SaveLoad
             .Height = Math.Max(.Height, 24)
             .Left = Math.Min(.Left, sw - 50)
             .Top = Math.Min(.Top, sh - 50)
-            .Left = Math.Max(.Left, 50 - .Width)
-            .Top = Math.Max(.Top, -30)
+            .Left = Math.Max(.Left, SystemInformation.VirtualScreen.Left + 50 - .Width)
+            .Top = Math.Max(.Top, SystemInformation.VirtualScreen.Top - 30)
         End With
     End Sub
 
